@@ -23,6 +23,7 @@ Public Class alert
 
     Private elrovexThread As Thread
     Delegate Sub SetLblProcessTextDelegate(ByVal Value As String)
+    Delegate Sub ShowResultDelegate(ByVal resultMessage As ArrayList)
     Private dtNow As DateTime
     Private tagateyear As Integer
     Public LblProcessTextDelegate As New SetLblProcessTextDelegate(AddressOf SetLblProcessText)
@@ -87,6 +88,13 @@ Public Class alert
         ' The first element is the status line. A second element, when present, goes into the
         ' copyable text box.
         Dim resultMessage As ArrayList = InserData()
+        Me.Invoke(New ShowResultDelegate(AddressOf ShowResult), New Object() {resultMessage})
+
+        elrovexThread.Abort()
+        elrovexThread.Join()
+    End Sub
+
+    Private Sub ShowResult(ByVal resultMessage As ArrayList)
         Me.labemsg.Text = resultMessage(0)
         If resultMessage.Count > 1 Then
             Me.TextBox1.Text = resultMessage(1)
@@ -95,9 +103,6 @@ Public Class alert
         End If
         'ボタンの有効化
         Me.btnClose.Enabled = True
-
-        elrovexThread.Abort()
-        elrovexThread.Join()
     End Sub
 
     Private Function InserData() As ArrayList
@@ -147,6 +152,7 @@ Public Class alert
                 If dr(0) > 0 Then
                     resultMessage.Add("本パッチは、既にインストール済みです。" & vbCrLf & "このためインストールは行われませんでした。")
                 Else
+                    dr.Close()
                     '処理開始のとき
                     Me.Invoke(LblProcessTextDelegate, New Object() {"環境が確認できました。インストールを実行中です・・・"})
                     System.Threading.Thread.Sleep(3000)
@@ -217,7 +223,7 @@ Public Class alert
         Dim DatabaseName As String = "elrovex"
         Dim UserId As String = "postgres"
         Dim PassWord As String = "YOUR_DB_PASSWORD"
-        Dim EnCoding As String = "UNICODE"
+        Dim EnCoding As String = "UTF8"
         Dim Pooling As String = "true"
         Dim ConnectionLifeitem As String = "0"
         Dim MaxPoolSize As String = "100"
@@ -249,13 +255,13 @@ Public Class alert
         sb.Append("Pooling=")
         sb.Append(Pooling)
         sb.Append(";")
-        sb.Append("Connection Lifeitem=")
+        sb.Append("Connection Lifetime=")
         sb.Append(ConnectionLifeitem)
         sb.Append(";")
-        sb.Append("Max Pool Size=")
+        sb.Append("Maximum Pool Size=")
         sb.Append(MaxPoolSize)
         sb.Append(";")
-        sb.Append("Min Pool Size=")
+        sb.Append("Minimum Pool Size=")
         sb.Append(MinPoolSize)
         sb.Append(";")
 
