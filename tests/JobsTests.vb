@@ -37,9 +37,10 @@ Public Class JobsTests
         ' The confirmation's title names last year.
         Dim search As Process = Process.Start("xdotool", "search --sync --onlyvisible --name ""ELROVEX PIMS " & (year - 1) & """")
         Assert.True(search.WaitForExit(30000))
-        While Not program.WaitForExit(500)
+        For i As Integer = 1 To 60
+            If program.WaitForExit(500) Then Exit For
             Process.Start("xdotool", "key Escape").WaitForExit()
-        End While
+        Next
         Assert.Equal(0, program.ExitCode)
         Assert.Equal(StaleRows, Rows())
     End Sub
