@@ -64,7 +64,7 @@ Public Class alert
             Me.Invoke(LblProcessTextDelegate, New Object() {"処理を開始しました・・・"})
             System.Threading.Thread.Sleep(2000)
         Catch ex As Exception
-            Dim resultMessage As ArrayList
+            Dim resultMessage As New ArrayList
             resultMessage.Add("エラーが発生しました。" & vbCrLf & "お手数をおかけいたしますが、ヘルプデスク" & vbCrLf & _
             "https://www.helpdesk.example" & vbCrLf & "にお問合せください。" & vbCrLf & "お問合せの際は、" _
             & "以下のテキスト（コピー可能）を付記してください。")
@@ -82,9 +82,11 @@ Public Class alert
 
     Private Sub RunProgress()
         '処理開始のとき
-        Me.btnClose.Enabled = False
-        Me.TextBox1.Visible = False
-        Me.btnCopy.Visible = False
+        Me.Invoke(New MethodInvoker(Sub()
+                                        Me.btnClose.Enabled = False
+                                        Me.TextBox1.Visible = False
+                                        Me.btnCopy.Visible = False
+                                    End Sub))
         ' The first element is the status line. A second element, when present, goes into the
         ' copyable text box.
         Dim resultMessage As ArrayList = InserData()
@@ -125,7 +127,7 @@ Public Class alert
                 resultMessage.Add("エラーが発生しました。" & vbCrLf & "お手数をおかけいたしますが、ヘルプデスク" & vbCrLf & "https://www.helpdesk.example" & vbCrLf & "にお問合せください。" & vbCrLf & "お問合せの際は、" & "以下のテキスト（コピー可能）を付記してください。")
                 resultMessage.Add(ex.Message)
                 OutputLog.OutputLogNoFile(ex.Message)
-                ' The outer Finally still runs on this return and closes the connection.
+                ' The outer Finally still runs on this return and closes the connection, if there is one.
                 Return resultMessage
             End Try
 
@@ -207,7 +209,9 @@ Public Class alert
 
         Finally
             '例外処理の最後に必ず実行される処理
-            con.Close()
+            If con IsNot Nothing Then
+                con.Close()
+            End If
         End Try
 
         '例外処理の後に実行される処理
@@ -267,12 +271,13 @@ Public Class alert
 
         '例外処理(TRY～CATCH～FINALLY～END TRY)
         Try
-            ' On failure the exception is only logged, and Nothing is returned to the caller.
+            ' On failure the exception is logged and passed on to the caller.
             con = New NpgsqlConnection(sb.ToString())
 
         Catch ex As Exception
             '例外が発生した時の処理
             OutputLog.OutputLogNoFile(ex.Message)
+            Throw
         Finally
             '例外処理の最後に必ず実行される処理
         End Try
