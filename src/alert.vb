@@ -25,7 +25,7 @@ Public Class alert
     Delegate Sub SetLblProcessTextDelegate(ByVal Value As String)
     Delegate Sub ShowResultDelegate(ByVal resultMessage As ArrayList)
     Private dtNow As DateTime
-    Private tagateyear As Integer
+    Private targetyear As Integer
     Public LblProcessTextDelegate As New SetLblProcessTextDelegate(AddressOf SetLblProcessText)
 
     <STAThreadAttribute()> _
@@ -54,8 +54,8 @@ Public Class alert
         dtNow = DateTime.Now
         ' Here the target year is the current year, one more than the year main shows in its
         ' confirmation.
-        tagateyear = dtNow.Year
-        Me.Text = "ELROVEX PIMS " + tagateyear.ToString + "年対応パッチのインストール"
+        targetyear = dtNow.Year
+        Me.Text = "ELROVEX PIMS " + targetyear.ToString + "年対応パッチのインストール"
         Try
             elrovexThread = New Thread(AddressOf Me.RunProgress)
             elrovexThread.Start()
@@ -145,7 +145,7 @@ Public Class alert
             sb = New StringBuilder()
             ' The patch counts as installed once group '37' has a row named with the target year.
             ' In that case nothing is changed.
-            sb.Append("select count(*) from mst_b_cd where mst_grp_cd='37' and mst_b_nm='" + tagateyear.ToString + "'")
+            sb.Append("select count(*) from mst_b_cd where mst_grp_cd='37' and mst_b_nm='" + targetyear.ToString + "'")
             cmd.CommandText = sb.ToString()
 
             dr = cmd.ExecuteReader()
@@ -169,9 +169,9 @@ Public Class alert
                     Dim startyear As Integer = 2005
                     Dim mst_b_cd As Integer = 1
                     Dim sort_no As Integer = 10
-                    ' Inserts one row per year from 2005 through tagateyear. For 2016 that is 12
+                    ' Inserts one row per year from 2005 through targetyear. For 2016 that is 12
                     ' rows, with codes 1 to 12 and sort numbers 10 to 120.
-                    While startyear <> tagateyear + 1
+                    While startyear <> targetyear + 1
                         sb = New StringBuilder()
                         sb.Append("insert into mst_b_cd (mst_grp_cd, mst_b_cd, mst_b_nm, sort_no, cre_tm,  upd_tm)")
                         sb.Append(" values ('37', '" + mst_b_cd.ToString + "', '" + startyear.ToString + "'," + sort_no.ToString + ", now(),  now() );")
@@ -187,11 +187,11 @@ Public Class alert
                     trn.Commit()
 
                     resultMessage.Add("インストールが正常に終了しました。" & vbCrLf & vbCrLf)
-                    ' Names the next year's submission, and tagateyear as the year that becomes
+                    ' Names the next year's submission, and targetyear as the year that becomes
                     ' selectable.
-                    resultMessage.Add("これにより" + CStr(tagateyear + 1) + "年1月～12月分の学会提出ファイル（" + _
-                                                                CStr(tagateyear + 1) + "年2月ごろ提出予定）が作成できます。" + vbCr + vbLf + _
-                                                                "画面でご確認いただくには、ELROVEX PIMSにログイン後、【学会提出】-【作成】メニューを選択していただくと、集計年に「" + CStr(tagateyear) + "年」が選択できるようになっています。")
+                    resultMessage.Add("これにより" + CStr(targetyear + 1) + "年1月～12月分の学会提出ファイル（" + _
+                                                                CStr(targetyear + 1) + "年2月ごろ提出予定）が作成できます。" + vbCr + vbLf + _
+                                                                "画面でご確認いただくには、ELROVEX PIMSにログイン後、【学会提出】-【作成】メニューを選択していただくと、集計年に「" + CStr(targetyear) + "年」が選択できるようになっています。")
                 End If
             End If
 

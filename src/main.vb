@@ -9,14 +9,14 @@ Module main
         Dim msg As String
         Dim res As DialogResult
         Dim dtNow As DateTime
-        Dim tagateyear As Integer
+        Dim targetyear As Integer
         Dim curryear As Integer
         dtNow = DateTime.Now
         curryear = dtNow.Year
         ' The confirmation speaks of last year's data. Run in 2017, it names January to December
         ' 2016, submitted around February 2017.
-        tagateyear = curryear - 1
-        msg = "このパッチをインストールすると、" + CStr(tagateyear) + "年1月～12月分の学会提出ファイル(" + CStr(curryear) + _
+        targetyear = curryear - 1
+        msg = "このパッチをインストールすると、" + CStr(targetyear) + "年1月～12月分の学会提出ファイル(" + CStr(curryear) + _
                                                  "年2月ごろ提出予定)が作成できるようになります。" + vbCr + vbLf + vbCr + vbLf
 
         msg = msg & "「OK」を押すとパッチのインストールを開始します。インストールは数十秒で完了します。" & vbCr & vbLf
@@ -28,7 +28,7 @@ Module main
         msg = msg & "(複数コンピュータのネットワークでご使用の場合は、サーバコンピュータ上で実行してください。)" & vbCr & vbLf & vbCr & vbLf
 
         res = MessageBox.Show(msg, _
-                       "ELROVEX PIMS " + CStr(tagateyear) + "年対応パッチ　インストール確認", _
+                       "ELROVEX PIMS " + CStr(targetyear) + "年対応パッチ　インストール確認", _
                        MessageBoxButtons.OKCancel, _
                        MessageBoxIcon.Information, _
                        MessageBoxDefaultButton.Button1)
