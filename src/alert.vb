@@ -89,7 +89,7 @@ Public Class alert
                                     End Sub))
         ' The first element is the status line. A second element, when present, goes into the
         ' copyable text box.
-        Dim resultMessage As ArrayList = InserData()
+        Dim resultMessage As ArrayList = InsertData()
         Me.Invoke(New ShowResultDelegate(AddressOf ShowResult), New Object() {resultMessage})
 
         elrovexThread.Abort()
@@ -107,7 +107,7 @@ Public Class alert
         Me.btnClose.Enabled = True
     End Sub
 
-    Private Function InserData() As ArrayList
+    Private Function InsertData() As ArrayList
         Dim resultMessage As New ArrayList
         Dim con As NpgsqlConnection
         Dim trn As NpgsqlTransaction
