@@ -229,7 +229,7 @@ Public Class alert
         Dim PassWord As String = "YOUR_DB_PASSWORD"
         Dim EnCoding As String = "UTF8"
         Dim Pooling As String = "true"
-        Dim ConnectionLifeitem As String = "0"
+        Dim ConnectionLifetime As String = "0"
         Dim MaxPoolSize As String = "100"
         Dim MinPoolSize As String = "1"
 
@@ -260,7 +260,7 @@ Public Class alert
         sb.Append(Pooling)
         sb.Append(";")
         sb.Append("Connection Lifetime=")
-        sb.Append(ConnectionLifeitem)
+        sb.Append(ConnectionLifetime)
         sb.Append(";")
         sb.Append("Maximum Pool Size=")
         sb.Append(MaxPoolSize)
