@@ -121,7 +121,6 @@ Public Class alert
                 ' The delete and all inserts share this transaction, so a failure leaves the
                 ' existing year list as it was.
                 trn = con.BeginTransaction()
-                trn.InitializeLifetimeService()
 
             Catch ex As Exception
                 resultMessage.Add("エラーが発生しました。" & vbCrLf & "お手数をおかけいたしますが、ヘルプデスク" & vbCrLf & "https://www.helpdesk.example" & vbCrLf & "にお問合せください。" & vbCrLf & "お問合せの際は、" & "以下のテキスト（コピー可能）を付記してください。")
@@ -236,7 +235,6 @@ Public Class alert
         Dim con As NpgsqlConnection
 
         Dim sb As StringBuilder
-        Dim alt As New alert()
         sb = New StringBuilder()
         sb.Append("Server=")
         sb.Append(ServerIP)
